@@ -1,0 +1,5 @@
+Namespace Global.Funcion
+
+    Public Class Funcion
+    End Class
+End Namespace
