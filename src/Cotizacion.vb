@@ -27,11 +27,10 @@ Public Class Cotizacion
                              ByVal factor_cobro As Long) As Boolean
         cnn = New SqlConnection()
         cnn = ser.Abrir
-        ' Now becomes text in the current culture and is read back as es-PY, so both must use the
-        ' same day-month order. The server must then read strFecha, sent as a quoted literal, as a
-        ' date.
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        ' Now becomes es-PY text and is read back as es-PY, whatever the current culture. The
+        ' server must then read strFecha, sent as a quoted day-first literal, as a date.
+        b = Date.Parse(Now.ToString(formato), formato)
+        strFecha = b.ToString(formato)
         ' There is no Catch, so errors reach the caller after the connection closes. True
         ' therefore means the insert ran.
         Try
@@ -82,9 +81,9 @@ Public Class Cotizacion
             Catch
             Finally
                 dr.Close()
-                ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -113,12 +112,12 @@ Public Class Cotizacion
                              ByVal codigo_usuario As Integer, _
                              ByVal codigo_empresa As Integer, ByVal factor_venta As Long, _
                              ByVal factor_cobro As Long) As Boolean
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        b = Date.Parse(Now.ToString(formato), formato)
+        strFecha = b.ToString(formato)
         cnn = New SqlConnection()
         cnn = ser.Abrir
-        b = Date.Parse(Now, formato)
-        strFecha = CStr(b)
+        b = Date.Parse(Now.ToString(formato), formato)
+        strFecha = b.ToString(formato)
 
         Try
             sql = ""
@@ -158,8 +157,11 @@ Public Class Cotizacion
               " ORDER BY CAST(FECHAMOVIMIENTO AS DATETIME) DESC"
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
     Public Function DsRecuperarRegistro(ByVal codigo_de_empresa As Long) As DataSet
@@ -169,8 +171,11 @@ Public Class Cotizacion
         ' Every settings column for the company is returned, and no match gives an empty table.
         da = New SqlDataAdapter("SELECT * FROM CONPARAMETRO WHERE CODEMPRESA = " & codigo_de_empresa & "", cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 End Class

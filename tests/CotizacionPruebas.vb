@@ -27,6 +27,8 @@ Public Class CotizacionPruebas
 
     <Fact>
     Public Sub ModificarCambiaLosFactores()
+        ' A month-first culture: the dates sent are still es-PY.
+        CultureInfo.CurrentCulture = New CultureInfo("en-US")
         cotizacion.Insertar("15/12/2026", 1, 1, 11, 6850, 6800)
         Assert.True(cotizacion.Modificar("15/12/2026", 1, 1, 11, 7000, 6900))
         Dim fila As DataRow = cotizacion.CargarCotizacion(11, 1, 0).Tables(0).Rows(0)
