@@ -25,7 +25,6 @@ Public Class Cotizacion
                              ByVal codigo_usuario As Integer, _
                              ByVal codigo_empresa As Integer, ByVal factor_venta As Long, _
                              ByVal factor_cobro As Long) As Boolean
-        cnn = New SqlConnection()
         cnn = ser.Abrir
         ' Now becomes es-PY text and is read back as es-PY, whatever the current culture. The
         ' server must then read strFecha, sent as a quoted day-first literal, as a date.
@@ -114,7 +113,6 @@ Public Class Cotizacion
                              ByVal factor_cobro As Long) As Boolean
         b = Date.Parse(Now.ToString(formato), formato)
         strFecha = b.ToString(formato)
-        cnn = New SqlConnection()
         cnn = ser.Abrir
         b = Date.Parse(Now.ToString(formato), formato)
         strFecha = b.ToString(formato)
@@ -142,8 +140,6 @@ Public Class Cotizacion
         Return True
     End Function
     Public Function CargarCotizacion(ByVal codigo_empresa As Integer, ByVal codigo_moneda As Integer, ByVal canDecimales As Integer) As DataSet
-        cnn = New SqlConnection()
-        da = New SqlDataAdapter
         cnn = ser.Abrir
         sql = ""
         ' Style 103 gives dd/mm/yyyy text, and STR pads to 10 characters, so 6850 with 2 decimals
@@ -165,9 +161,7 @@ Public Class Cotizacion
         Return ds
     End Function
     Public Function DsRecuperarRegistro(ByVal codigo_de_empresa As Long) As DataSet
-        cnn = New SqlConnection()
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         ' Every settings column for the company is returned, and no match gives an empty table.
         da = New SqlDataAdapter("SELECT * FROM CONPARAMETRO WHERE CODEMPRESA = " & codigo_de_empresa & "", cnn)
         ds = New DataSet
