@@ -111,8 +111,6 @@ Public Class Cotizacion
                              ByVal codigo_usuario As Integer, _
                              ByVal codigo_empresa As Integer, ByVal factor_venta As Long, _
                              ByVal factor_cobro As Long) As Boolean
-        b = Date.Parse(Now.ToString(formato), formato)
-        strFecha = b.ToString(formato)
         cnn = ser.Abrir
         b = Date.Parse(Now.ToString(formato), formato)
         strFecha = b.ToString(formato)
