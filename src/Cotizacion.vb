@@ -20,7 +20,7 @@ Public Class Cotizacion
 
     Dim fecha As Date
 
-    Dim b As Date
+    Dim fechaGrabacion As Date
     Public Function Insertar(ByVal fecha_movimiento As String, ByVal codigo_moneda As Integer, _
                              ByVal codigo_usuario As Integer, _
                              ByVal codigo_empresa As Integer, ByVal factor_venta As Long, _
@@ -28,8 +28,8 @@ Public Class Cotizacion
         cnn = ser.Abrir
         ' Now becomes es-PY text and is read back as es-PY, whatever the current culture. The
         ' server must then read strFecha, sent as a quoted day-first literal, as a date.
-        b = Date.Parse(Now.ToString(formato), formato)
-        strFecha = b.ToString(formato)
+        fechaGrabacion = Date.Parse(Now.ToString(formato), formato)
+        strFecha = fechaGrabacion.ToString(formato)
         ' There is no Catch, so errors reach the caller after the connection closes. True
         ' therefore means the insert ran.
         Try
@@ -112,8 +112,8 @@ Public Class Cotizacion
                              ByVal codigo_empresa As Integer, ByVal factor_venta As Long, _
                              ByVal factor_cobro As Long) As Boolean
         cnn = ser.Abrir
-        b = Date.Parse(Now.ToString(formato), formato)
-        strFecha = b.ToString(formato)
+        fechaGrabacion = Date.Parse(Now.ToString(formato), formato)
+        strFecha = fechaGrabacion.ToString(formato)
 
         Try
             sql = ""
