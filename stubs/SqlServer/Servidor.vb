@@ -97,7 +97,7 @@ Public Class Servidor
         l.ReadBytes(l.ReadInt32() - 4)
         Dim cmd As New SqliteCommand("", base)
         If tipo = 1 Then
-            cmd.CommandText = Unicode.GetString(l.ReadBytes(datos.Length))
+            cmd.CommandText = Iso(Unicode.GetString(l.ReadBytes(datos.Length)))
         Else
             ' sp_executesql: the statement, its declarations, then each value under its name.
             l.ReadBytes(6)
@@ -150,7 +150,7 @@ Public Class Servidor
         sql = Regex.Replace(sql, "CONVERT\(VARCHAR\(\d+\), *(\w+), *103\)", "strftime('%d/%m/%Y', $1)")
         sql = Regex.Replace(sql, "\bSTR\((\w+), *(\d+), *(\d+)\)", "printf('%$2.$3f', $1)")
         sql = Regex.Replace(sql, "CAST\((\w+) AS DATETIME\)", "datetime($1)")
-        Return Iso(sql)
+        Return sql
     End Function
 
     ' Day-first date text, with or without its time, becomes ISO text, which SQLite compares and sorts.
